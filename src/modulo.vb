@@ -28,9 +28,9 @@ Module modulo
 
     Function ndGetRowIndex(ByVal ws As ExcelWorksheet, ByVal testoDaCercare As String)
 
-        ' Empty cells give False through CBool(Nothing). First throws if no cell starts with the
+        ' Empty cells give False. First throws if no cell starts with the
         ' text.
-        Return ws.Cells("A:XFD").Where(Function(cell As ExcelRangeBase) CBool(cell.Value?.ToString.StartsWith(testoDaCercare))).Select(Function(cell As ExcelRangeBase) cell).First.Start.Row
+        Return ws.Cells("A:XFD").Where(Function(cell As ExcelRangeBase) If(cell.Value?.ToString.StartsWith(testoDaCercare), False)).Select(Function(cell As ExcelRangeBase) cell).First.Start.Row
 
     End Function
 
@@ -59,14 +59,14 @@ Module modulo
     Sub ndReplace(ByVal ws As ExcelWorksheet, ByVal valueToSearch As String, ByVal valueToReplace As Object, ByVal fromRow As Integer, ByVal fromCol As Integer, ByVal toRow As Integer, ByVal toCol As Integer)
 
         If valueToSearch = "$id$" Then Exit Sub
-        Dim query = ws.Cells(fromRow, fromCol, toRow, toCol).Where(Function(cell As ExcelRangeBase) CBool(cell.Value?.ToString.Contains(valueToSearch))).Select(Function(cell As ExcelRangeBase) cell)
+        Dim query = ws.Cells(fromRow, fromCol, toRow, toCol).Where(Function(cell As ExcelRangeBase) If(cell.Value?.ToString.Contains(valueToSearch), False)).Select(Function(cell As ExcelRangeBase) cell)
         ndReplace(query, valueToSearch, valueToReplace)
     End Sub
     Sub ndReplaceInRow(ByVal ws As ExcelWorksheet, ByVal row As Integer, ByVal valueToSearch As String, ByVal valueToReplace As Object)
 
         If valueToSearch = "$id$" Then Exit Sub
         ' Columns A–M, the same range ndInsertRowAfter copies.
-        Dim query = ws.Cells($"A{row}:M{row}").Where(Function(cell As ExcelRangeBase) CBool(cell.Value?.ToString.Contains(valueToSearch))).Select(Function(cell As ExcelRangeBase) cell)
+        Dim query = ws.Cells($"A{row}:M{row}").Where(Function(cell As ExcelRangeBase) If(cell.Value?.ToString.Contains(valueToSearch), False)).Select(Function(cell As ExcelRangeBase) cell)
         ndReplace(query, valueToSearch, valueToReplace)
     End Sub
     ''' <summary>
